@@ -198,7 +198,7 @@ Public Class UPDFRW
 
 
             Dim appo_Msg As String = ""
-            appo_bRet = ModGen.ReadXMLConf(FileXMLConf, appo_Msg)
+            appo_bRet = Not appo_bRet OrElse ModGen.ReadXMLConf(FileXMLConf, appo_Msg)   'file mancante: resta ErrorFileXMLNotExist
             If Not appo_bRet Then
                 Ins2Log(appo_Msg)
                 appo_Ret = enInit.ErrorDuringReadFIleXML
@@ -300,7 +300,7 @@ Public Class UPDFRW
                 lcProt.Retry = appo_HW.Retry_frame
                 lcProt.Logging = glLogging
                 lcProt.IpAddress = glIPAddress
-
+                lcProt.StopBit = lcStopBit
 
 
                 appo_Val = lcProt.InitCOM(glCommPort, CInt(glBaudRate), lcParity, CType(glProtocolMode, cInfo_HW.enCommModality), appo_Msg)
@@ -1081,12 +1081,12 @@ Public Class UPDFRW
                                                                         Dim appo_ActualPackFRL As Integer = 0
                                                                         Dim appo_ActualCont As Integer
                                                                         For appo_ActualCont = LBound(FRW.StructImageHEX(j).bData) To UBound(FRW.StructImageHEX(j).bData) Step appo_NumByteToSend
-                                                                            If appo_ActualPackFRL = appo_LastPackOK + 1 Then
-                                                                                'riprendo da qui
+                                                                            If appo_ActualPackFRL = appo_LastPackOK Then
+                                                                                'riprendo dal pacchetto dopo l'ultimo OK: il passo del ciclo porta avanti appo_i e appo_ContRow
                                                                                 appo_Log = String.Format("**** ERROR **** NEW POINT FRAME FOUND RETRY FROM THIS POINT")
                                                                                 Ins2Log(appo_Log)
                                                                                 appo_ContRow = appo_ActualPackFRL
-                                                                                appo_i = appo_ActualCont
+                                                                                appo_i = appo_ActualCont - appo_Step
                                                                                 appo_Send = ModBusProt.enSendDataResult.enReturnACK
                                                                                 Exit For
                                                                             End If
