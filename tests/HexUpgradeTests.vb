@@ -88,6 +88,13 @@ Public Class HexUpgradeTests
             Assert.Contains("packet 3 refused, last OK 2", appo_H.DeviceOutput.ToString)
             Assert.Equal(Harness.Erased(224, Block200), IO.File.ReadAllBytes(appo_H.ImagePath))
         End Using
+        'primo pacchetto del secondo blocco rifiutato: si riprende da lì, non dall'offset del contatore
+        Using appo_H As New Harness("--refuse 5")
+            appo_H.Run(Function(u) u.RunAction(1, "1.0.0", appo_H.WriteHex(Block1, Block2), 100, 1, 7))
+            Assert.Equal(UPDFRW.enResultAction.msgSuccess, appo_H.FinalResult)
+            Assert.Contains("packet 5 refused, last OK 4", appo_H.DeviceOutput.ToString)
+            Assert.Equal(Harness.Erased(&H240, Block1, Block2), IO.File.ReadAllBytes(appo_H.ImagePath))
+        End Using
     End Sub
 
     <Fact>

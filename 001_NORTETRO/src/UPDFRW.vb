@@ -923,6 +923,7 @@ Public Class UPDFRW
                                             Dim appo_LB As Integer = LBound(FRW.StructImageHEX(j).bData)
                                             Dim appo_UB As Integer = UBound(FRW.StructImageHEX(j).bData)
                                             Dim appo_Step As Integer = appo_NumByteToSend
+                                            Dim appo_ContRowBlock As Integer = appo_ContRow    'counter del primo pacchetto del blocco
                                             For appo_i As Integer = appo_LB To appo_UB Step appo_Step
                                                 'qui lavoro un pacchetto
                                                 If lcAbort Then Exit For
@@ -1078,7 +1079,7 @@ Public Class UPDFRW
                                                                     Else
                                                                         appo_Log = String.Format("**** ERROR **** LAST OK IS PREVIOUS FRAME FIND IT")
                                                                         Ins2Log(appo_Log)
-                                                                        Dim appo_ActualPackFRL As Integer = 0
+                                                                        Dim appo_ActualPackFRL As Integer = appo_ContRowBlock - 1    'i counter proseguono da un blocco all'altro
                                                                         Dim appo_ActualCont As Integer
                                                                         For appo_ActualCont = LBound(FRW.StructImageHEX(j).bData) To UBound(FRW.StructImageHEX(j).bData) Step appo_NumByteToSend
                                                                             If appo_ActualPackFRL = appo_LastPackOK Then
