@@ -61,6 +61,8 @@ Public Class Crypt
                     Else
                         intTemp = intTemp Mod 255
                     End If
+                    'il byte 255 darebbe lo stesso valore del byte 0 (Mod 255): va sul 255, che Mod 255 non dà mai
+                    If bytSrc(intSrcPos) = 255 Then intTemp = 255
 
                     If intKPos < intKLen Then
                         intKPos = intKPos + 1
@@ -107,6 +109,7 @@ Public Class Crypt
                             b = b - intSrcAsc
                         End If
                     End If
+                    If (intTemp Xor bytKey(intKPos * 2 - 2)) = 255 Then b = 255    '255 è solo il byte 255 (vedi cifratura)
                     bytSrc(i) = b
                     i = i + 1
                     intSrcAsc = intTemp
