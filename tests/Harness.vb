@@ -69,8 +69,9 @@ Public Class Harness
     End Property
 
     'starts an upgrade, which must start, and waits for its end
-    Public Sub Run(ByVal Start As Func(Of UPDFRW, UPDFRW.enRunActionResult))
-        Assert.Equal(UPDFRW.enInit.Success, Upd.Init())
+    Public Sub Run(ByVal Start As Func(Of UPDFRW, UPDFRW.enRunActionResult), Optional ByVal WithInit As Boolean = True)
+        lcDone.Reset()
+        If WithInit Then Assert.Equal(UPDFRW.enInit.Success, Upd.Init())
         Assert.Equal(UPDFRW.enRunActionResult.Success, Start(Upd))
         Assert.True(lcDone.WaitOne(120000), "the upgrade did not end")
     End Sub

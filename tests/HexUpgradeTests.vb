@@ -53,14 +53,15 @@ Public Class HexUpgradeTests
     Public Sub DynamicFrameSendsAShortLastPacketAndWhiteBlocksAreSkipped()
         Using appo_H As New Harness
             appo_H.Run(Function(u) u.RunAction(3, "1.0.0", appo_H.WriteHex(Block200), 100, 1, 7))
-            AssertSuccess(appo_H, 3, 5)
+            AssertSuccess(appo_H, 2, 5)
             Dim appo_Expected() As Byte = Harness.Erased(200, Block200)
-            For appo_i As Integer = 48 To 143
+            'il pacchetto 144-191 comincia dove comincia il blocco bianco 144-150 e lo contiene
+            For appo_i As Integer = 48 To 191
                 appo_Expected(appo_i) = 255
             Next
             Assert.Equal(appo_Expected, IO.File.ReadAllBytes(appo_H.ImagePath))
             Assert.Contains("memory written", appo_H.DeviceOutput.ToString)
-            Assert.Contains(", 3 packets", appo_H.DeviceOutput.ToString)
+            Assert.Contains(", 2 packets", appo_H.DeviceOutput.ToString)
         End Using
     End Sub
 
@@ -100,11 +101,17 @@ Public Class HexUpgradeTests
     <Fact>
     Public Sub StopUpgradeEndsTheRunAsAbortedByTheUser()
         Using appo_H As New Harness
-            AddHandler appo_H.Upd.ProgressPackUpgrade, Sub(c, t) appo_H.Upd.StopUpgrade()
+            Dim appo_Stop As Boolean = True
+            AddHandler appo_H.Upd.ProgressPackUpgrade, Sub(c, t) If appo_Stop Then appo_H.Upd.StopUpgrade()
             appo_H.Run(Function(u) u.RunAction(1, "1.0.0", appo_H.WriteHex(New KeyValuePair(Of Integer, Byte())(0, Harness.Bytes(16384, 4))), 100, 1, 7))
             Assert.Equal(UPDFRW.enResultAction.msgError, appo_H.FinalResult)
             Assert.Equal("Upgrade aborted by the user", appo_H.FinalText)
             Assert.True(appo_H.Progress.Max(Function(p) p(0)) < 512)
+            'l'upgrade seguente, senza un nuovo Init, va fino in fondo
+            appo_Stop = False
+            appo_H.Run(Function(u) u.RunAction(1, "1.0.0", appo_H.WriteHex(Block1), 100, 1, 7), False)
+            Assert.Equal(UPDFRW.enResultAction.msgSuccess, appo_H.FinalResult)
+            Assert.Equal(Harness.Erased(128, Block1), IO.File.ReadAllBytes(appo_H.ImagePath))
         End Using
     End Sub
 

@@ -120,6 +120,7 @@ Module ModGen
     Public Sub WaitFor(ByVal Seconds As Integer)
         Dim appo_TimeWaiting As Double = Timer
         Do Until Timer > appo_TimeWaiting + Seconds
+            If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
             Threading.Thread.Sleep(10)
             System.Windows.Forms.Application.DoEvents()
         Loop

@@ -400,6 +400,7 @@ Public Class UPDFRW
                 appo_FRWCore.vMajDevice = appo_VersionDevice(0)
                 appo_FRWCore.vMinDevice = appo_VersionDevice(1)
 
+                lcAbort = False    'un annullamento precedente non ferma questo upgrade
                 lcBackgroundWorker.RunWorkerAsync(appo_FRWCore)
                 Return enRunActionResult.Success
 
@@ -512,6 +513,7 @@ Public Class UPDFRW
                 appo_FRWCoreOldIME.DeviceAddress = DeviceAddress
                 appo_FRWCoreOldIME.ForceNoChangeBaud = ForceNoChangeBaud
 
+                lcAbort = False    'un annullamento precedente non ferma questo upgrade
                 lcBackgroundWorker.RunWorkerAsync(appo_FRWCoreOldIME)
                 Return enRunActionResult.Success
 
@@ -704,6 +706,7 @@ Public Class UPDFRW
                                         appo_TimeOut = appo_HW.Timeout_ProgrammingCode
                                         appo_TimeWaiting = Timer
                                         Do While Timer < appo_TimeWaiting + appo_TimeOut
+                                            If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
                                             Threading.Thread.Sleep(10)
                                             System.Windows.Forms.Application.DoEvents()
                                             'verifica se la seriale è presente
@@ -725,6 +728,7 @@ Public Class UPDFRW
                                         appo_TimeOut = appo_HW.Timeout_COM
                                         appo_TimeWaiting = Timer
                                         Do While Timer < appo_TimeWaiting + appo_TimeOut
+                                            If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
                                             Threading.Thread.Sleep(10)
                                             System.Windows.Forms.Application.DoEvents()
                                             'verifica se la seriale è presente
@@ -824,6 +828,7 @@ Public Class UPDFRW
                                             appo_TimeOut = 5
                                             appo_TimeWaiting = Timer
                                             Do While Timer < appo_TimeWaiting + appo_TimeOut
+                                                If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
                                                 Threading.Thread.Sleep(10)
                                                 System.Windows.Forms.Application.DoEvents()
                                             Loop
@@ -886,6 +891,7 @@ Public Class UPDFRW
                                         Ins2Log(appo_Log)
                                         appo_TimeWaiting = Timer
                                         Do While Timer < appo_TimeWaiting + appo_HW.Timeout_Boot_mode_Session
+                                            If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
                                             System.Windows.Forms.Application.DoEvents()
                                         Loop
 
@@ -934,8 +940,7 @@ Public Class UPDFRW
 
                                                 If arrWhiteBlocks IsNot Nothing AndAlso arrWhiteBlocks.Count > 0 Then
                                                     Dim WhiteBF As IEnumerable(Of cWhiteBlocks) = From myWhiteB As cWhiteBlocks In arrWhiteBlocks
-                                                                                                  Where (appo_AddressEnd < myWhiteB.Endblk And appo_AddressEnd > myWhiteB.Startblk) Or
-                                                                                                        (appo_AddressEnd + appo_NumByteToSend - 1 > myWhiteB.Startblk And appo_AddressEnd + appo_NumByteToSend - 1 < myWhiteB.Endblk)
+                                                                                                  Where (appo_AddressEnd <= myWhiteB.Endblk And appo_AddressEnd + appo_NumByteToSend - 1 >= myWhiteB.Startblk)
                                                                                                   Select myWhiteB
                                                     If WhiteBF.Count > 0 Then
                                                         'questo pacchetto viene saltato
@@ -1088,6 +1093,7 @@ Public Class UPDFRW
                                                                                 Ins2Log(appo_Log)
                                                                                 appo_ContRow = appo_ActualPackFRL
                                                                                 appo_i = appo_ActualCont - appo_Step
+                                                                                appo_lngSumPacket = 0    'il pacchetto rifiutato non entra nella somma dei dati: lo si rimanda
                                                                                 appo_Send = ModBusProt.enSendDataResult.enReturnACK
                                                                                 Exit For
                                                                             End If
@@ -1716,6 +1722,7 @@ Public Class UPDFRW
 
         appo_TimeWaiting = Timer
         Do Until Timer > appo_TimeWaiting + Pausa
+            If Timer < appo_TimeWaiting Then appo_TimeWaiting = appo_TimeWaiting - 86400    'mezzanotte: Timer riparte da 0
             System.Threading.Thread.Sleep(10)
             System.Windows.Forms.Application.DoEvents()
             If lcAbort Then Exit Do

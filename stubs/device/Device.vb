@@ -3,7 +3,8 @@
 ' - Modbus RTU frames of the HEX upgrade, direct or through the PowerBus gateway (9 bytes before the inner function):
 '   CRC checked (a wrong one gets no answer), answered with their echo; data packets (101/3) checked for their counter
 '   (the next one expected) and checksum, a wrong one refused with 229/19 and the last OK counter; their data is written
-'   into a memory that starts erased (0xFF); closing boot mode (101/4) writes that memory to the file.
+'   into a memory that starts erased (0xFF); closing boot mode (101/4) writes that memory to the file when the sum it
+'   carries is that of the accepted packets' data, else refuses it (229/3) and writes nothing.
 ' - the old IME protocol of the S-record upgrade: the RESET frame (function 16, "RESET") and "E" (erase) answered "Y",
 '   each S-record line "Y" when its checksum is right, "N" otherwise; S7, S8 or S9 write the memory to the file.
 ' Use: StubDevice <port> <file.bin> [--refuse N] [--usb]
@@ -19,6 +20,7 @@ Module Device
     Private lcMemory As New Dictionary(Of Long, Byte)
     Private lcNextPack As Integer = 1
     Private lcPackets As Integer
+    Private lcSum As Integer
     Private lcReset As Boolean
 
     Sub Main(ByVal Args() As String)
@@ -106,6 +108,7 @@ Module Device
                 lcMemory.Clear()
                 lcNextPack = 1
                 lcPackets = 0
+                lcSum = 0
                 Console.WriteLine("boot mode open: {0} packets announced", Cmd(2) * 256 + Cmd(3))
             Case 3
                 Dim appo_Count As Integer = Cmd(2) * 256 + Cmd(3)
@@ -122,10 +125,15 @@ Module Device
                 Dim appo_Add As Long = ((CLng(Cmd(5)) * 256 + Cmd(6)) * 256 + Cmd(7)) * 256 + Cmd(8)
                 For appo_i As Integer = 0 To appo_n - 1
                     lcMemory(appo_Add + appo_i) = Cmd(9 + appo_i)
+                    lcSum = (lcSum + Cmd(9 + appo_i)) And 65535
                 Next
                 lcNextPack += 1
                 lcPackets += 1
             Case 4
+                If Cmd(2) * 256 + Cmd(3) <> lcSum Then
+                    Console.WriteLine("boot mode closed with sum {0}, data sum {1}: memory not written", Cmd(2) * 256 + Cmd(3), lcSum)
+                    Return {229, 3}
+                End If
                 WriteMemory()
             Case 5
                 Console.WriteLine("reset")
