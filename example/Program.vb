@@ -21,7 +21,7 @@ Module Program
             Return 0
         End If
 
-        Dim appo_Opt As New Dictionary(Of String, String) From {{"conf", "001_NORTETRO/conf/Devices.xml"}, {"media", "lan"}, {"ip", ""}, {"port", "0"},
+        Dim appo_Opt As New Dictionary(Of String, String) From {{"conf", "NORTETRO/conf/Devices.xml"}, {"media", "lan"}, {"ip", ""}, {"port", "0"},
             {"com", "0"}, {"baud", "38400"}, {"parity", "0"}, {"stopbit", "1"}, {"log", ""}, {"work", "."}, {"nochangebaud", "1"}}
         For Each appo_Arg As String In Args.Skip(1)
             appo_Opt(appo_Arg.Split("="c)(0)) = appo_Arg.Substring(appo_Arg.IndexOf("="c) + 1)

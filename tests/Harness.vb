@@ -45,12 +45,12 @@ Public Class Harness
         End If
         Upd = New UPDFRW With {.UICulture = "EN", .MediaType = UPDFRW.enMediaType.MediaLan, .CommPort = 0,
             .IPAddress = "127.0.0.1", .IPPortModBus = Port, .BaudRate = UPDFRW.enBaudRate.Baud_38400,
-            .FileXMLConf = Path.Combine(Root, "001_NORTETRO", "conf", "Devices.xml"),
+            .FileXMLConf = Path.Combine(Root, "NORTETRO", "conf", "Devices.xml"),
             .PathLogging = Work, .PathCommonApplicationData = Work, .Logging = True}
     End Sub
 
     Private Shared Function FindRoot(ByVal Dir As String) As String
-        Do Until Directory.Exists(Path.Combine(Dir, "001_NORTETRO"))
+        Do Until Directory.Exists(Path.Combine(Dir, "NORTETRO"))
             Dir = Path.GetDirectoryName(Dir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         Return Dir
