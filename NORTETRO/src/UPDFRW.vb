@@ -322,14 +322,14 @@ Public Class UPDFRW
                     appo_Msg = "Gestione screensaver"
                     Ins2Log(appo_Msg)
 
-                    Dim appo_stateScreeSaver As Boolean = GetScreenSaverState()
-                    If appo_stateScreeSaver Then
+                    Dim appo_stateScreenSaver As Boolean = GetScreenSaverState()
+                    If appo_stateScreenSaver Then
                         appo_Msg = "Gestione screensaver attivo"
                         Ins2Log(appo_Msg)
 
                         glScreenSaverState = enScreenSaverState.Active
-                        appo_stateScreeSaver = SetScreenSaverState(False, False)
-                        appo_Msg = "Disattivazione screensaver:" & appo_stateScreeSaver
+                        appo_stateScreenSaver = SetScreenSaverState(False, False)
+                        appo_Msg = "Disattivazione screensaver:" & appo_stateScreenSaver
                         Ins2Log(appo_Msg)
 
                     Else
@@ -364,7 +364,7 @@ Public Class UPDFRW
                 Dim appo_FRWCore As New structFRWCore
                 appo_FRWCore.CodeObject = ObjectCode
                 appo_FRWCore.EMSFAddress = DeviceAddress
-                appo_FRWCore.EMSFDevieCode = ObjectCode
+                appo_FRWCore.EMSFDeviceCode = ObjectCode
                 If CurrentBootLoaderVersion = "NOVER" Then
                     'prendo il primo
                     appo_FRWCore.EVO = appo_FRW.FirmwareBootloaderVersions(0).EVO
@@ -376,11 +376,11 @@ Public Class UPDFRW
                         appo_FRWCore.ENABLEDFRAMEDYNAMIC = appo_FRW.FirmwareBootloaderVersions(0).ENABLEDFRAMEDYNAMIC
                     Else
                         'guardo qual è la versione di Boot giusta
-                        Dim appo_FWBootlaoderVer As cFirmwareBootloaderVersion = Nothing
-                        appo_FWBootlaoderVer = GetRightBootVersion(appo_FRW.FirmwareBootloaderVersions, appo_VersionBootloaderDevice(0), appo_VersionBootloaderDevice(1), appo_VersionBootloaderDevice(2))
-                        If appo_FWBootlaoderVer IsNot Nothing Then
-                            appo_FRWCore.EVO = appo_FWBootlaoderVer.EVO
-                            appo_FRWCore.ENABLEDFRAMEDYNAMIC = appo_FWBootlaoderVer.ENABLEDFRAMEDYNAMIC
+                        Dim appo_FWBootloaderVer As cFirmwareBootloaderVersion = Nothing
+                        appo_FWBootloaderVer = GetRightBootVersion(appo_FRW.FirmwareBootloaderVersions, appo_VersionBootloaderDevice(0), appo_VersionBootloaderDevice(1), appo_VersionBootloaderDevice(2))
+                        If appo_FWBootloaderVer IsNot Nothing Then
+                            appo_FRWCore.EVO = appo_FWBootloaderVer.EVO
+                            appo_FRWCore.ENABLEDFRAMEDYNAMIC = appo_FWBootloaderVer.ENABLEDFRAMEDYNAMIC
                         End If
                     End If
                 End If
@@ -487,14 +487,14 @@ Public Class UPDFRW
                     appo_Msg = "Gestione screensaver"
                     Ins2Log(appo_Msg)
 
-                    Dim appo_stateScreeSaver As Boolean = GetScreenSaverState()
-                    If appo_stateScreeSaver Then
+                    Dim appo_stateScreenSaver As Boolean = GetScreenSaverState()
+                    If appo_stateScreenSaver Then
                         appo_Msg = "Gestione screensaver attivo"
                         Ins2Log(appo_Msg)
 
                         glScreenSaverState = enScreenSaverState.Active
-                        appo_stateScreeSaver = SetScreenSaverState(False, False)
-                        appo_Msg = "Disattivazione screensaver:" & appo_stateScreeSaver
+                        appo_stateScreenSaver = SetScreenSaverState(False, False)
+                        appo_Msg = "Disattivazione screensaver:" & appo_stateScreenSaver
                         Ins2Log(appo_Msg)
 
                     Else
@@ -629,7 +629,7 @@ Public Class UPDFRW
                             appo_Tmp(0) = 100   'pkt count msb
                             appo_Tmp(1) = 0  'pkt count lsb
 
-                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                             appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                         Else
                             appo_InFrame = Nothing
@@ -651,7 +651,7 @@ Public Class UPDFRW
                                 appo_Tmp(0) = 101   'pkt count msb
                                 appo_Tmp(1) = 0  'pkt count lsb
 
-                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                 appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                             Else
                                 ReDim appo_Tmp(2)
@@ -779,7 +779,7 @@ Public Class UPDFRW
                                         appo_Tmp(1) = 5
                                         appo_Tmp(2) = CByte(FRW.ID_FRW)    'In base al firmware caricato
 
-                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                         appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_ProgrammingCode)
                                     Else
                                         appo_InFrame = Nothing
@@ -802,7 +802,7 @@ Public Class UPDFRW
                                             appo_Tmp(0) = 100   'pkt count msb
                                             appo_Tmp(1) = 1  'pkt count lsb
 
-                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                             appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                         Else
                                             appo_InFrame = Nothing
@@ -862,7 +862,7 @@ Public Class UPDFRW
                                     appo_Tmp(8) = 0
                                     appo_Tmp(9) = 0
 
-                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                     appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_Boot_mode_Session)
                                 Else
                                     ReDim appo_Tmp(10)
@@ -902,7 +902,7 @@ Public Class UPDFRW
 
 
                                 If appo_Send = ModBusProt.enSendDataResult.enReturnACK Then
-                                    Dim appo_AddressEnd As UInt32
+                                    Dim appo_AddressPacket As UInt32
                                     Dim appo_j As Integer
                                     Dim appo_ContRow As Integer = 1    'counter fw
                                     Dim appo_CHK As Integer
@@ -934,18 +934,18 @@ Public Class UPDFRW
                                                 'qui lavoro un pacchetto
                                                 If lcAbort Then Exit For
 
-                                                appo_AddressEnd = appo_i + FRW.StructImageHEX(j).minADD
+                                                appo_AddressPacket = appo_i + FRW.StructImageHEX(j).minADD
 
                                                 Dim AddToSend As Boolean = True
 
                                                 If arrWhiteBlocks IsNot Nothing AndAlso arrWhiteBlocks.Count > 0 Then
                                                     Dim WhiteBF As IEnumerable(Of cWhiteBlocks) = From myWhiteB As cWhiteBlocks In arrWhiteBlocks
-                                                                                                  Where (appo_AddressEnd <= myWhiteB.Endblk And appo_AddressEnd + appo_NumByteToSend - 1 >= myWhiteB.Startblk)
+                                                                                                  Where (appo_AddressPacket <= myWhiteB.Endblk And appo_AddressPacket + appo_NumByteToSend - 1 >= myWhiteB.Startblk)
                                                                                                   Select myWhiteB
                                                     If WhiteBF.Count > 0 Then
                                                         'questo pacchetto viene saltato
                                                         'questo vuoto è segnalato nel log
-                                                        appo_Log = String.Format("WHITE BLOCK found for packet: start:{0} end:{1}", appo_AddressEnd, appo_AddressEnd + appo_NumByteToSend - 1)
+                                                        appo_Log = String.Format("WHITE BLOCK found for packet: start:{0} end:{1}", appo_AddressPacket, appo_AddressPacket + appo_NumByteToSend - 1)
                                                         Ins2Log(appo_Log)
                                                         AddToSend = False
                                                     End If
@@ -967,10 +967,10 @@ Public Class UPDFRW
                                                     appo_OutFrame(4) = CByte(appo_ContRow And 255)      'Counterlsb
 
                                                     appo_OutFrame(5) = appo_NumByteToSend
-                                                    appo_OutFrame(6) = (appo_AddressEnd And &HFF000000UL) \ 16777216
-                                                    appo_OutFrame(7) = (appo_AddressEnd And &HFF0000UL) \ 65536
-                                                    appo_OutFrame(8) = (appo_AddressEnd And &HFF00UL) \ 256
-                                                    appo_OutFrame(9) = (appo_AddressEnd And &HFFUL)
+                                                    appo_OutFrame(6) = (appo_AddressPacket And &HFF000000UL) \ 16777216
+                                                    appo_OutFrame(7) = (appo_AddressPacket And &HFF0000UL) \ 65536
+                                                    appo_OutFrame(8) = (appo_AddressPacket And &HFF00UL) \ 256
+                                                    appo_OutFrame(9) = (appo_AddressPacket And &HFFUL)
 
                                                     Dim appo_Num_Byte_Dati As Integer
 
@@ -1039,7 +1039,7 @@ Public Class UPDFRW
                                                         Dim appo_TmpOutFrame(appo_OutFrame.Length - 2) As Byte
                                                         Buffer.BlockCopy(appo_OutFrame, 1, appo_TmpOutFrame, 0, appo_OutFrame.Length - 1)
                                                         ReDim appo_OutFrameLo(0)
-                                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_TmpOutFrame, appo_OutFrameLo)
+                                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_TmpOutFrame, appo_OutFrameLo)
 
                                                         'This frame required answer...this frame is necessary in order to complete the packet programming
                                                         appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
@@ -1124,7 +1124,7 @@ Public Class UPDFRW
                                                             appo_Tmp(2) = appo_Chk_sum \ 256
                                                             appo_Tmp(3) = appo_Chk_sum And 255
 
-                                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                                             appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                                         Else
                                                             appo_InFrame = Nothing
@@ -1151,7 +1151,7 @@ Public Class UPDFRW
                                                                 appo_Tmp(0) = 101   'pkt count msb
                                                                 appo_Tmp(1) = 1  'pkt count lsb
 
-                                                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                                                 appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                                             Else
                                                                 appo_InFrame = Nothing
@@ -1173,7 +1173,7 @@ Public Class UPDFRW
                                                                     appo_Tmp(0) = 100   'pkt count msb
                                                                     appo_Tmp(1) = 1  'pkt count lsb
 
-                                                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                                                     appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                                                 Else
                                                                     appo_InFrame = Nothing
@@ -1216,7 +1216,7 @@ Public Class UPDFRW
                                         appo_Tmp(2) = appo_Chk_sum \ 256        'Nel campo length in ModBus INVIO LO SOMMATORIO DEI DATI per invio pacchetto
                                         appo_Tmp(3) = appo_Chk_sum And 255
 
-                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                         appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                     Else
                                         appo_InFrame = Nothing
@@ -1240,7 +1240,7 @@ Public Class UPDFRW
                                             appo_Tmp(0) = 101   'pkt count msb
                                             appo_Tmp(1) = 1  'pkt count lsb
 
-                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                             appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                         Else
                                             appo_InFrame = Nothing
@@ -1262,7 +1262,7 @@ Public Class UPDFRW
                                                 appo_Tmp(0) = 100   'pkt count msb
                                                 appo_Tmp(1) = 1  'pkt count lsb
 
-                                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                                appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                                 appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                             Else
                                                 appo_InFrame = Nothing
@@ -1295,7 +1295,7 @@ Public Class UPDFRW
                                         appo_Tmp(0) = 101   'pkt count msb
                                         appo_Tmp(1) = 1  'pkt count lsb
 
-                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                        appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                         appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                     Else
                                         appo_InFrame = Nothing
@@ -1317,7 +1317,7 @@ Public Class UPDFRW
                                             appo_Tmp(0) = 100   'pkt count msb
                                             appo_Tmp(1) = 1  'pkt count lsb
 
-                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                            appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                             appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                         Else
                                             appo_InFrame = Nothing
@@ -1343,7 +1343,7 @@ Public Class UPDFRW
                                     appo_Tmp(0) = 100   'pkt count msb
                                     appo_Tmp(1) = 1  'pkt count lsb
 
-                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDevieCode, appo_Tmp, appo_OutFrameLo)
+                                    appo_Open = lcProt.MakeGatewayFrame(appo_HW.AddressAction, FRW.EMSFAddress, FRW.EMSFDeviceCode, appo_Tmp, appo_OutFrameLo)
                                     appo_Send = lcProt.SendFrame(appo_OutFrameLo, appo_InFrame, ModBusProt.enSendFrameType.enTypeFrameECHOGTW, appo_HW.Timeout_interframe)
                                 Else
                                     appo_InFrame = Nothing
@@ -1701,9 +1701,9 @@ Public Class UPDFRW
                     appo_strmsg = "Riattivazione screensaver"
                     Ins2Log(appo_strmsg)
 
-                    Dim appo_stateScreeSaver As Boolean
-                    appo_stateScreeSaver = SetScreenSaverState(True, False)
-                    appo_strmsg = "Esito riattivazione screensaver:" & appo_stateScreeSaver
+                    Dim appo_stateScreenSaver As Boolean
+                    appo_stateScreenSaver = SetScreenSaverState(True, False)
+                    appo_strmsg = "Esito riattivazione screensaver:" & appo_stateScreenSaver
                     Ins2Log(appo_strmsg)
 
                 Case Else
@@ -1747,7 +1747,7 @@ Public Class UPDFRW
         Public ID_HW As String
         Public PowerBus As Boolean
         Public EMSFAddress As Byte
-        Public EMSFDevieCode As Integer
+        Public EMSFDeviceCode As Integer
         Public StructImageHEX() As structImageHEX
         Public Firmware As cFirmware
         Public ENABLEDFRAMEDYNAMIC As Integer
