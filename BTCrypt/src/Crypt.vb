@@ -34,7 +34,7 @@ Public Class Crypt
         Dim b As Integer
 
         Try
-            If Src = "" Or Src = "" Then
+            If Src = "" Then
                 ' EXIT if there is noText to process
                 Crypt = ""
                 Exit Function

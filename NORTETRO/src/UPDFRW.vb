@@ -154,7 +154,7 @@ Public Class UPDFRW
         'primo controllo se cultura non esiste utilizzo EN
         Try
             Try
-                My.Application.ChangeUICulture(glUICulture.ToString)
+                My.Application.ChangeUICulture(glUICulture)
             Catch ex As Exception
                 My.Application.ChangeUICulture("EN")
             End Try
@@ -245,7 +245,7 @@ Public Class UPDFRW
             If appo_HW IsNot Nothing Then
                 lcTimeout_resetFW = glXMLConf.Info_HWs(glID_HW).Timeout_resetFW
                 appo_HW.AddressAction = InterfaceAddress
-                Dim appo_IDFirmware As String = Val(ID_FRW).ToString
+                Dim appo_IDFirmware As String = ID_FRW.ToString
                 Dim appo_FRW As cFirmware = Nothing
                 Try
                     appo_FRW = appo_HW.Firmwares.Item(appo_IDFirmware)
@@ -426,7 +426,7 @@ Public Class UPDFRW
             glID_HW = ObjectCode.ToString
             Dim appo_HW As cInfo_HW = glXMLConf.Info_HWs(glID_HW)
             If appo_HW IsNot Nothing Then
-                Dim appo_IDFirmware As String = Val(ID_FRW).ToString
+                Dim appo_IDFirmware As String = ID_FRW.ToString
                 Dim appo_FRW As cFirmware = Nothing
                 Try
                     appo_FRW = appo_HW.Firmwares.Item(appo_IDFirmware)
@@ -536,7 +536,7 @@ Public Class UPDFRW
     Private Sub lcBackgroundWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles lcBackgroundWorker.DoWork
         Try
             Try
-                My.Application.ChangeUICulture(glUICulture.ToString)
+                My.Application.ChangeUICulture(glUICulture)
             Catch ex As Exception
                 My.Application.ChangeUICulture("EN")
             End Try
@@ -1078,18 +1078,18 @@ Public Class UPDFRW
                                                                 Else
                                                                     If appo_ContRow = appo_LastPackOK Then
                                                                         'Repack - è Retry
-                                                                        appo_Log = String.Format("**** ERROR **** LAST OK IS CURRENT FRAME")
+                                                                        appo_Log = "**** ERROR **** LAST OK IS CURRENT FRAME"
                                                                         Ins2Log(appo_Log)
                                                                         appo_Send = ModBusProt.enSendDataResult.enReturnACK
                                                                     Else
-                                                                        appo_Log = String.Format("**** ERROR **** LAST OK IS PREVIOUS FRAME FIND IT")
+                                                                        appo_Log = "**** ERROR **** LAST OK IS PREVIOUS FRAME FIND IT"
                                                                         Ins2Log(appo_Log)
                                                                         Dim appo_ActualPackFRL As Integer = appo_ContRowBlock - 1    'i counter proseguono da un blocco all'altro
                                                                         Dim appo_ActualCont As Integer
                                                                         For appo_ActualCont = LBound(FRW.StructImageHEX(j).bData) To UBound(FRW.StructImageHEX(j).bData) Step appo_NumByteToSend
                                                                             If appo_ActualPackFRL = appo_LastPackOK Then
                                                                                 'riprendo dal pacchetto dopo l'ultimo OK: il passo del ciclo porta avanti appo_i e appo_ContRow
-                                                                                appo_Log = String.Format("**** ERROR **** NEW POINT FRAME FOUND RETRY FROM THIS POINT")
+                                                                                appo_Log = "**** ERROR **** NEW POINT FRAME FOUND RETRY FROM THIS POINT"
                                                                                 Ins2Log(appo_Log)
                                                                                 appo_ContRow = appo_ActualPackFRL
                                                                                 appo_i = appo_ActualCont - appo_Step
@@ -1404,7 +1404,7 @@ Public Class UPDFRW
             Dim appo_Msg As String = ""
             Dim appo_bAbort As Boolean = False
 
-            appo_Log = String.Format("=========== START PROCEDURE ===========")
+            appo_Log = "=========== START PROCEDURE ==========="
             Ins2Log(appo_Log)
 
             appo_Log = String.Format("Start SendMOT with DeviceAddress:{0} ObjectCode:{1} ForceNoChangeBaud:{2}", FRW.DeviceAddress, FRW.CodeObject, FRW.ForceNoChangeBaud)
@@ -1475,7 +1475,7 @@ Public Class UPDFRW
                         Err.Raise(10001, , appo_Msg)
                 End Select
 
-                appo_Log = String.Format(String.Format("Input Parity:{0} send:{1}", lcParity, appo_ByteParity))
+                appo_Log = String.Format("Input Parity:{0} send:{1}", lcParity, appo_ByteParity)
                 Ins2Log(appo_Log)
 
                 Dim appo_TransmitDataLo() As Byte     'chiamata ModBus
