@@ -1437,16 +1437,16 @@ Public Class UPDFRW
                 End If
 
                 Select Case appo_baudRate
-                    Case 4800
+                    Case enBaudRate.Baud_4800
                         appo_configBaudRate = enBaudRate.Baud_4800
                         appo_Byte = 0 + FRW.Info_HW.OLD_IME_BAUDRATE_Addend
-                    Case 9600
+                    Case enBaudRate.Baud_9600
                         appo_configBaudRate = enBaudRate.Baud_9600
                         appo_Byte = 1 + FRW.Info_HW.OLD_IME_BAUDRATE_Addend
-                    Case 19200
+                    Case enBaudRate.Baud_19200
                         appo_configBaudRate = enBaudRate.Baud_19200
                         appo_Byte = 2 + FRW.Info_HW.OLD_IME_BAUDRATE_Addend
-                    Case 38400
+                    Case enBaudRate.Baud_38400
                         appo_configBaudRate = enBaudRate.Baud_38400
                         appo_Byte = 3 + FRW.Info_HW.OLD_IME_BAUDRATE_Addend
                     Case Else
