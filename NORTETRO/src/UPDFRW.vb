@@ -84,13 +84,13 @@ Public Class UPDFRW
         End Set
     End Property
 
-    Private glFileXMLConf As String = ""
+    Private lcFileXMLConf As String = ""
     Public Property FileXMLConf As String
         Get
-            Return glFileXMLConf
+            Return lcFileXMLConf
         End Get
         Set(ByVal value As String)
-            glFileXMLConf = value
+            lcFileXMLConf = value
         End Set
     End Property
 
